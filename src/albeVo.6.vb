@@ -153,7 +153,7 @@ Partial Public Class albeVo
                         If IsDBNull(.Controls("老人市番号").Value) Then
                             If IsDBNull(.Controls("公費負担者番号").Value) Then
                                 If IsDBNull(.Controls("第２公費負担者番号").Value) Then
-                                    openApp.Run("HKKAKUNIN", strHokensho, DBNull.Value, DBNull.Value, DBNull.Value, 177770, Val(.Controls("本人コード").Value))
+                                    openApp.Run("HKKAKUNIN", strHokensho, DBNull.Value, DBNull.Value, DBNull.Value, Val(.Controls("カルテ番号").Value), Val(.Controls("本人コード").Value))
                                 Else
                                     openApp.Run("HKKAKUNIN", strHokensho, DBNull.Value, DBNull.Value, strKohi2, Val(.Controls("カルテ番号").Value), Val(.Controls("本人コード").Value))
                                 End If

@@ -243,6 +243,7 @@ Partial Public Class albeVo
                 Application.Exit()
                 Exit Sub
             End If
+            sendID.Text = sArray(0)
         Else
             If IsArray(iInfo.icode) = False Then iInfo.Initialize()
             sendID.Visible = False
@@ -253,9 +254,11 @@ Partial Public Class albeVo
 
             tgFuncs.tgLog("起動")
         End If
+        tgReadIni()
     End Sub
 
     Private Sub lorrevexLinkBar_FormClosing(ByVal sender As Object, ByVal e As System.Windows.Forms.FormClosingEventArgs) Handles Me.FormClosing
+        tgWriteIni()
     End Sub
 
     Private Sub tgReadIni()
