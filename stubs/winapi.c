@@ -104,10 +104,7 @@ int GetPrivateProfileStringA(const char *section, const char *key, const char *d
     Span value = { (char *)def, strlen(def) };
     int n;
     if (size <= 0) { free(buf); return 0; }
-    if (buf) {
-        find_key(buf, section, key, &line, &value, &insert);
-        if (!line) value.start = (char *)def, value.len = strlen(def);
-    }
+    if (buf) find_key(buf, section, key, &line, &value, &insert);
     n = value.len < (size_t)size - 1 ? (int)value.len : size - 1;
     memcpy(out, value.start, (size_t)n);
     out[n] = '\0';
