@@ -4,7 +4,7 @@
  *
  * KERNEL32.DLL: GetPrivateProfileStringA and WritePrivateProfileStringA read and write INI
  * files. Paths are Windows paths, where a backslash separates folders. Section and key names
- * match without regard to case.
+ * match without regard to case. Writing a NULL string removes the key.
  * ole32: this machine has no COM, so GetRunningObjectTable and CreateBindCtx return a failure
  * HRESULT and no object.
  */
@@ -120,11 +120,15 @@ int WritePrivateProfileStringA(const char *section, const char *key, const char 
     FILE *f;
     if (!buf) buf = calloc(1, 1);
     find_key(buf, section, key, &line, &value, &insert);
+    if (!text && !line) { free(buf); return 1; }
     name = unix_path(path);
     f = fopen(name, "wb");
     free(name);
     if (!f) { free(buf); return 0; }
-    if (line) {
+    if (!text) {
+        fwrite(buf, 1, (size_t)(line - buf), f);
+        tail = next_line(line);
+    } else if (line) {
         /* Only the key's own line is replaced; its line ending stays. */
         char *eol = line + strcspn(line, "\r\n");
         fwrite(buf, 1, (size_t)(line - buf), f);

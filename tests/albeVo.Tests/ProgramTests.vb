@@ -15,6 +15,14 @@ Public Class ProgramTests
     <Fact>
     Public Sub PollerStatusFollowsTheSystembarFilesUntilASecondEnd()
         Using albeVo As New ScratchAlbeVo()
+            Dim client As String = Path.Combine(albeVo.Folder, "client.mdb")
+            Dim server As String = Path.Combine(albeVo.Folder, "server.mdb")
+            albeVo.Sqlite("server.mdb", "CREATE TABLE [医師リスト] (端末番号 INTEGER, 医師名 TEXT); INSERT INTO [医師リスト] VALUES (1, '山田'), (2, '佐藤');")
+            albeVo.Sqlite("debug.mdb", "CREATE TABLE inistate (" & String.Join(",", {"dt", "st"}.SelectMany(
+                Function(prefix) {"Update", "Status", "KarteNo", "KarteNoBranch", "Branch", "Name", "Kana", "Sex", "Birth", "Age",
+                                  "JDate", "JCode", "Postal", "Address", "Address1", "Address2", "Tel", "Job"}.Select(Function(column) prefix & column))) & ",cnt);")
+            ' A longer doctor list from an earlier run.
+            albeVo.WriteText(PatientIni, "[Doctor]" & vbCrLf & "5=old" & vbCrLf)
             Dim poller As Process = albeVo.Start()
             Dim status As Func(Of String) = Function() albeVo.Ini(PatientIni, "Patient.Info", "Status")
 
@@ -26,14 +34,15 @@ Public Class ProgramTests
             Assert.Equal("0", albeVo.Ini(PatientIni, "Doctor", "Select"))
             Assert.Contains("起動", albeVo.ReadText("albeVoLog.txt", Encoding.GetEncoding("shift_jis")))
 
-            Dim client As String = Path.Combine(albeVo.Folder, "client.mdb")
-            Dim server As String = Path.Combine(albeVo.Folder, "server.mdb")
+            Assert.Equal("old", albeVo.Ini(PatientIni, "Doctor", "5"))
+
             File.WriteAllText(client, "")
-            File.WriteAllText(server, "")
             albeVo.WriteText("lorrevexSystembar.ini", "[System]" & vbCrLf & "ClientDB=" & client & vbCrLf & "ServerDB=" & server & vbCrLf)
             Assert.True(ScratchAlbeVo.WaitFor(Function() status() = "2"), "ClientDB free")
-            ' The doctor list cannot be read here: the error is logged and the poller goes on.
-            Assert.True(ScratchAlbeVo.WaitFor(Function() albeVo.ReadText("albeVoLog.txt", Encoding.GetEncoding("shift_jis")).Contains("OleDb")))
+            Assert.True(ScratchAlbeVo.WaitFor(Function() albeVo.Ini(PatientIni, "Doctor", "2") = "佐藤"), "doctor list")
+            Assert.Equal("山田", albeVo.Ini(PatientIni, "Doctor", "1"))
+            Assert.Equal("", albeVo.Ini(PatientIni, "Doctor", "5"))
+            Assert.Equal("0", albeVo.Ini(PatientIni, "Doctor", "Select"))
 
             albeVo.WriteText("lorrevexSystembar.ini", "[System]" & vbCrLf & "ClientDB=" & client & ".gone" & vbCrLf & "ServerDB=" & server & vbCrLf)
             Assert.True(ScratchAlbeVo.WaitFor(Function() status() = "21"), "ClientDB not opened, no access process")
@@ -45,6 +54,9 @@ Public Class ProgramTests
             Assert.False(poller.HasExited)
             albeVo.Start("end")
             Assert.True(poller.WaitForExit(20000))
+            ' One change-log row for each status written, and no error logged on good files.
+            Assert.Equal("4 2 21 24", albeVo.Sqlite("debug.mdb", "SELECT group_concat(dtStatus, ' ') FROM inistate;").Trim())
+            Assert.Matches("^[0-9/: ]+,起動\s*$", albeVo.ReadText("albeVoLog.txt", Encoding.GetEncoding("shift_jis")))
         End Using
     End Sub
 

@@ -47,6 +47,11 @@ Friend NotInheritable Class ScratchAlbeVo
         IO.File.WriteAllText(Path.Combine(Folder, fileName), text)
     End Sub
 
+    ''' <summary>Runs SQL with the sqlite3 command on a database of the folder and returns what it printed.</summary>
+    Public Function Sqlite(database As String, sql As String) As String
+        Return Run("sqlite3", """" & Path.Combine(Folder, database) & """ """ & sql & """")
+    End Function
+
     ''' <summary>The value of a key in one of the program's INI files, or "" when it is not there.</summary>
     Public Function Ini(fileName As String, section As String, key As String) As String
         Return IniValue(ReadText(fileName, Encoding.UTF8), section, key)
