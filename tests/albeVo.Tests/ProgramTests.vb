@@ -26,7 +26,8 @@ Public Class ProgramTests
             Dim poller As Process = albeVo.Start()
             Dim status As Func(Of String) = Function() albeVo.Ini(PatientIni, "Patient.Info", "Status")
 
-            Assert.True(ScratchAlbeVo.WaitFor(Function() status() = "4"), "no lorrevexSystembar.ini")
+            ' [Screen] is written after Status in each tick.
+            Assert.True(ScratchAlbeVo.WaitFor(Function() status() = "4" AndAlso albeVo.Ini(PatientIni, "Screen", "height") <> ""), "no lorrevexSystembar.ini")
             Dim screen As String() = ScratchAlbeVo.Run("xdotool", "getdisplaygeometry").Trim().Split(" "c)
             Assert.Equal(screen(0), albeVo.Ini(PatientIni, "Screen", "width"))
             Assert.Equal(screen(1), albeVo.Ini(PatientIni, "Screen", "height"))
@@ -39,9 +40,10 @@ Public Class ProgramTests
             File.WriteAllText(client, "")
             albeVo.WriteText("lorrevexSystembar.ini", "[System]" & vbCrLf & "ClientDB=" & client & vbCrLf & "ServerDB=" & server & vbCrLf)
             Assert.True(ScratchAlbeVo.WaitFor(Function() status() = "2"), "ClientDB free")
-            Assert.True(ScratchAlbeVo.WaitFor(Function() albeVo.Ini(PatientIni, "Doctor", "2") = "佐藤"), "doctor list")
+            ' The keys after the list go last.
+            Assert.True(ScratchAlbeVo.WaitFor(Function() albeVo.Ini(PatientIni, "Doctor", "5") = ""), "doctor list")
             Assert.Equal("山田", albeVo.Ini(PatientIni, "Doctor", "1"))
-            Assert.Equal("", albeVo.Ini(PatientIni, "Doctor", "5"))
+            Assert.Equal("佐藤", albeVo.Ini(PatientIni, "Doctor", "2"))
             Assert.Equal("0", albeVo.Ini(PatientIni, "Doctor", "Select"))
 
             albeVo.WriteText("lorrevexSystembar.ini", "[System]" & vbCrLf & "ClientDB=" & client & ".gone" & vbCrLf & "ServerDB=" & server & vbCrLf)
