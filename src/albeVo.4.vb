@@ -603,11 +603,10 @@ Partial Public Class albeVo
                 Call SetIniData(inifile, inisection, Format(Me.iInfo.icode(i), "0"), Me.iInfo.iname(i))
             Next
 
-            ' Keys imax+1 through 11 are passed Nothing; for example, imax 3 gives keys "4" to
-            ' "11". With imax above 10 the loop does not run. These keys are positional counts,
-            ' not terminal numbers.
-            For i = Me.iInfo.imax To 10
-                Call SetIniData(inifile, inisection, Format(i + 1, "0"), Nothing)
+            ' Keys "1" to "11" that are not a terminal number in the list are passed Nothing, which
+            ' removes them. Keys above 11 are not touched.
+            For i = 0 To 10
+                If Array.IndexOf(Me.iInfo.icode, CLng(i + 1), 0, Me.iInfo.imax) < 0 Then Call SetIniData(inifile, inisection, Format(i + 1, "0"), Nothing)
             Next
 
             ' tgIniWrite never writes KarteNo or KarteNoBranch in dbSearch 1 mode, so they are

@@ -17,12 +17,12 @@ Public Class ProgramTests
         Using albeVo As New ScratchAlbeVo()
             Dim client As String = Path.Combine(albeVo.Folder, "client.mdb")
             Dim server As String = Path.Combine(albeVo.Folder, "server.mdb")
-            albeVo.Sqlite("server.mdb", "CREATE TABLE [医師リスト] (端末番号 INTEGER, 医師名 TEXT); INSERT INTO [医師リスト] VALUES (1, '山田'), (2, '佐藤');")
+            albeVo.Sqlite("server.mdb", "CREATE TABLE [医師リスト] (端末番号 INTEGER, 医師名 TEXT); INSERT INTO [医師リスト] VALUES (1, '山田'), (3, '佐藤');")
             albeVo.Sqlite("debug.mdb", "CREATE TABLE inistate (" & String.Join(",", {"dt", "st"}.SelectMany(
                 Function(prefix) {"Update", "Status", "KarteNo", "KarteNoBranch", "Branch", "Name", "Kana", "Sex", "Birth", "Age",
                                   "JDate", "JCode", "Postal", "Address", "Address1", "Address2", "Tel", "Job"}.Select(Function(column) prefix & column))) & ",cnt);")
-            ' A longer doctor list from an earlier run.
-            albeVo.WriteText(PatientIni, "[Doctor]" & vbCrLf & "5=old" & vbCrLf)
+            ' A doctor list from an earlier run, with a terminal number that the list no longer has.
+            albeVo.WriteText(PatientIni, "[Doctor]" & vbCrLf & "2=old" & vbCrLf)
             Dim poller As Process = albeVo.Start()
             Dim status As Func(Of String) = Function() albeVo.Ini(PatientIni, "Patient.Info", "Status")
 
@@ -35,15 +35,15 @@ Public Class ProgramTests
             Assert.Equal("0", albeVo.Ini(PatientIni, "Doctor", "Select"))
             Assert.Contains("起動", albeVo.ReadText("albeVoLog.txt", Encoding.GetEncoding("shift_jis")))
 
-            Assert.Equal("old", albeVo.Ini(PatientIni, "Doctor", "5"))
+            Assert.Equal("old", albeVo.Ini(PatientIni, "Doctor", "2"))
 
             File.WriteAllText(client, "")
             albeVo.WriteText("lorrevexSystembar.ini", "[System]" & vbCrLf & "ClientDB=" & client & vbCrLf & "ServerDB=" & server & vbCrLf)
             Assert.True(ScratchAlbeVo.WaitFor(Function() status() = "2"), "ClientDB free")
-            ' The keys after the list go last.
-            Assert.True(ScratchAlbeVo.WaitFor(Function() albeVo.Ini(PatientIni, "Doctor", "5") = ""), "doctor list")
+            ' The keys that are not in the list go last, and terminal numbers are keys, not positions.
+            Assert.True(ScratchAlbeVo.WaitFor(Function() albeVo.Ini(PatientIni, "Doctor", "2") = ""), "doctor list")
             Assert.Equal("山田", albeVo.Ini(PatientIni, "Doctor", "1"))
-            Assert.Equal("佐藤", albeVo.Ini(PatientIni, "Doctor", "2"))
+            Assert.Equal("佐藤", albeVo.Ini(PatientIni, "Doctor", "3"))
             Assert.Equal("0", albeVo.Ini(PatientIni, "Doctor", "Select"))
 
             albeVo.WriteText("lorrevexSystembar.ini", "[System]" & vbCrLf & "ClientDB=" & client & ".gone" & vbCrLf & "ServerDB=" & server & vbCrLf)
