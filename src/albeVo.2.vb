@@ -83,7 +83,7 @@ Partial Public Class albeVo
         Next
 
         ' Each early exit writes a distinct status: 4, 2, 21, 24, 22, 23, 25, then 30 to 34 for
-        ' database failures, and 1 for success.
+        ' database failures, 26 for any other exception, and 1 for success.
         If accessFound = False Then
             pInfo.stat = 21
 
@@ -561,11 +561,14 @@ Partial Public Class albeVo
 
             j = 14
         Catch ex As Exception
-            ' No status is written on this path. The failed step and its message appear only in
-            ' txtCode and txtName.
+            ' The failed step and its message appear in txtCode and txtName, the running object is
+            ' released, and status 26 is written.
             tgLog("その他のエラー：" & ex.Message & vbCrLf)
             txtCode.Text = j.ToString
             txtName.Text = ex.Message
+            If rot IsNot Nothing Then ReleaseComObject(rot)
+            pInfo.stat = 26
+            tgIniWrite(pInfo)
         End Try
 
     End Sub

@@ -11,9 +11,9 @@ Partial Public Class albeVo
     Inherits System.Windows.Forms.Form
 
     ''' <summary>
-    ''' Writes one status to the settings file on every path except an exception: 1 done, 2
-    ''' database not locked, 3 database missing, 21 no matching process, 22 form not open, 23
-    ''' 支払率表紙 not numeric, 24 no running object.
+    ''' Writes one status to the settings file on every path: 1 done, 2 database not locked, 3
+    ''' database missing, 21 no matching process, 22 form not open, 23 支払率表紙 not numeric, 24
+    ''' no running object, 26 any other exception.
     ''' </summary>
     Private Sub tgIniUpdateOld()
         ' INIファイル 更新
@@ -241,11 +241,14 @@ Partial Public Class albeVo
             tgIniWrite(pinfo)
             Marshal.ReleaseComObject(objApp)
         Catch ex As Exception
-            ' An exception writes no status to the settings file. It only logs the message and
-            ' clears the two text boxes.
+            ' An exception logs the message, clears the two text boxes, releases the running
+            ' object and writes status 26.
             tgFuncs.tgLog("エラー：" + ex.Message + vbCrLf)
             txtCode.Text = ""
             txtName.Text = ""
+            If objApp IsNot Nothing Then Marshal.ReleaseComObject(objApp)
+            pinfo.stat = 26
+            tgIniWrite(pinfo)
         End Try
 
     End Sub
