@@ -54,9 +54,9 @@ Partial Public Class albeVo
         Dim iCht As Long
         iCht = 0
         tgName = ""
+        Dim tgApp As Object = Nothing   'アプリケーション
         Try
 
-            Dim tgApp As Object             'アプリケーション
             Dim f As Object                 '個別フォーム
             Dim v As Object                 'フォーム
             tgApp = GetObject(tgPath)
@@ -82,14 +82,15 @@ Partial Public Class albeVo
             End If
 
             v = tgApp.Forms(tgForm)         '個別フォームを取得
-            ' Val turns non-numeric text into 0, and a missing control throws into the empty Catch
-            ' below.
+            ' Val turns non-numeric text into 0, and a missing control throws into the Catch
+            ' below, which releases the application.
             iCht = Val(v.Controls("カルテ番号").Value)        '診察券番号
             tgName = v.Controls("氏名").Value           '氏名
             System.Runtime.InteropServices.Marshal.ReleaseComObject(tgApp)
 
         Catch ex As Exception
             '初めてのカルテなど、必要なコントロールが存在しないエラーになる場合がある
+            If tgApp IsNot Nothing Then Marshal.ReleaseComObject(tgApp)
         End Try
         ' Int of iCht / 10 drops the last digit, e.g. 12345 gives 1234; when reading failed, iCht
         ' stays 0 and "0" is shown.

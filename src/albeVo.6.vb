@@ -66,10 +66,11 @@ Partial Public Class albeVo
         patientID = 0
         patientName = ""
 
+        Dim openApp As Object = Nothing
         Try
 
             'Accessの場合
-            Dim openApp As Object = GetObject(mdbPath)
+            openApp = GetObject(mdbPath)
             Dim flgfrm As Boolean
             flgfrm = False
             ' Access lists only open forms in Forms, so this checks that the patient master form
@@ -81,7 +82,6 @@ Partial Public Class albeVo
                 End If
             Next
             If flgfrm = False Then
-                Marshal.ReleaseComObject(openApp)
                 txtCode.Text = ""
                 txtName.Text = "開かれていない"
                 ' A missing form ends the command with only the status text and no message box.
@@ -1251,10 +1251,12 @@ Partial Public Class albeVo
                 End With
 
             End If
-            Marshal.ReleaseComObject(openApp)
 
         Catch ex As Exception
             MsgBox(ex.Message)
+        Finally
+            ' Every exit of the command, early or by an exception, releases the application.
+            If openApp IsNot Nothing Then Marshal.ReleaseComObject(openApp)
         End Try
 
     End Sub
