@@ -70,8 +70,8 @@ Module tgFuncs
     Public Cn As OleDb.OleDbConnection
     Public Cm As OleDb.OleDbCommand
     ''' <summary>
-    ''' tgGetConfigInfo replaces this with DataDyna whenever the INI exists, so it must run before
-    ''' tgOpenDB for the INI path to apply.
+    ''' tgGetConfigInfo replaces this with DataDyna whenever the INI has a value for it, so it must
+    ''' run before tgOpenDB for the INI path to apply.
     ''' </summary>
     Public MDBPATH As String = "D:\dynsv\datadyna.mdb"
     ''' <summary>
@@ -298,9 +298,8 @@ Module tgFuncs
             If IsNumeric(str) Then ival = CInt(CSng(str))
             ci.telopSize = ival
 
-            ' This overwrites the database path even when DataDyna is empty, which leaves tgOpenDB
-            ' with an empty data source.
-            MDBPATH = ci.datadyna
+            ' An empty DataDyna keeps the database path that was already set.
+            If ci.datadyna <> "" Then MDBPATH = ci.datadyna
             ret = True
         End If
         Return ret
