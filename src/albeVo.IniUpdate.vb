@@ -12,7 +12,7 @@ Partial Public Class albeVo
         Dim myPatientForm As String
         Dim myDailyForm As String
         Dim myProcess As Process
-        Dim myFlag As String
+        Dim processName As String
         Dim tgExist As Boolean
         Dim accessFound As Boolean
         Dim pInfo As PcodeInfo
@@ -73,9 +73,9 @@ Partial Public Class albeVo
         ' any case, is taken as the running application.
         For Each myProcess In System.Diagnostics.Process.GetProcesses
             If myProcess.MainWindowTitle.Length <> 0 Then
-                myFlag = myProcess.ProcessName
-                myFlag = myFlag.ToLower
-                If myFlag.IndexOf("access") >= 0 Then
+                processName = myProcess.ProcessName
+                processName = processName.ToLower
+                If processName.IndexOf("access") >= 0 Then
                     accessFound = True
                     Exit For
                 End If
@@ -94,15 +94,9 @@ Partial Public Class albeVo
         myPatientForm = "患者マスター"
         myDailyForm = "スタート画面"
 
-        Dim i As Long
         Dim j As Long
-        Dim str As String
 
-        i = 0
-        str = ""
-
-
-        Dim rot As Object
+        Dim accessApp As Object = Nothing
         Dim patientForm As Object
         Dim dailyForm As Object
 
@@ -113,17 +107,17 @@ Partial Public Class albeVo
         Dim frm As Object
         Dim patientFormExist As Boolean
         Dim dailyFormExist As Boolean
-        Dim buka1 As String
+        Dim payRate As String
         Dim isel As Long
         Dim selidx As Integer
         Dim tid As String
         Dim mySQL As String
-        Dim readingrate As OleDbDataReader
+        Dim reader As OleDbDataReader
         Dim myAge As Integer
-        Dim fXnen As String
-        Dim fXgetu As String
-        Dim fXbi As String
-        Dim fGetu As String
+        Dim birthEra As String
+        Dim birthYear As String
+        Dim birthMonth As String
+        Dim birthDay As String
         Dim myGen As Integer
         Dim t1, t2 As Date
         Dim ymonth As Integer
@@ -135,8 +129,8 @@ Partial Public Class albeVo
         Try
 
 
-            rot = GetObjectFromROT(MDBPATH, False)
-            If rot Is Nothing Then
+            accessApp = GetObjectFromROT(MDBPATH, False)
+            If accessApp Is Nothing Then
                 pInfo.stat = 24
 
                 tgIniWrite(pInfo)
@@ -155,14 +149,14 @@ Partial Public Class albeVo
             j = 104
             ' Adding 10000 to the form count leaves a marker that records the count. If reading
             ' Forms throws, j stays 104.
-            j = rot.Forms.Count + 10000
+            j = accessApp.Forms.Count + 10000
             ' A server path containing "tasv" skips the form scan and assumes the patient form is
             ' open. In that case dailyFormExist stays False, and xxLog.ini holds only the path.
             If datadynaPath.ToLower.IndexOf("tasv") >= 0 Then
                 patientFormExist = True
             Else
 
-                For Each frm In rot.Forms
+                For Each frm In accessApp.Forms
                     j = 105
                     cntm = cntm + 1
                     j = 1000 + cntm
@@ -189,23 +183,23 @@ Partial Public Class albeVo
                 pInfo.stat = 22
 
                 tgIniWrite(pInfo)
-                ReleaseComObject(rot)
+                ReleaseComObject(accessApp)
                 Exit Sub
             End If
 
             j = 4
 
-            patientForm = rot.Forms(myPatientForm)
+            patientForm = accessApp.Forms(myPatientForm)
             j = 5
-            buka1 = ""
+            payRate = ""
             If (IsDBNull(patientForm.Controls("支払率表紙").Value) = True) Then
             Else
-                buka1 = patientForm.Controls("支払率表紙").Value
+                payRate = patientForm.Controls("支払率表紙").Value
             End If
-            ' A null payment rate leaves buka1 empty, which IsNumeric rejects, so status 23 is
+            ' A null payment rate leaves payRate empty, which IsNumeric rejects, so status 23 is
             ' written.
-            If IsNumeric(buka1) = False Then
-                ReleaseComObject(rot)
+            If IsNumeric(payRate) = False Then
+                ReleaseComObject(accessApp)
                 pInfo.stat = 23
                 tgIniWrite(pInfo)
                 Exit Sub
@@ -214,7 +208,7 @@ Partial Public Class albeVo
             If (IsDBNull(patientForm.Controls("カルテ番号").Value) = True) Then
                 pInfo.stat = 25
                 tgIniWrite(pInfo)
-                ReleaseComObject(rot)
+                ReleaseComObject(accessApp)
                 Exit Sub
 
             End If
@@ -233,7 +227,7 @@ Partial Public Class albeVo
             j = 7
             If dailyFormExist = True Then
                 ' 端末番号
-                dailyForm = rot.Forms(myDailyForm)
+                dailyForm = accessApp.Forms(myDailyForm)
                 ' The terminal number is read only when the daily form is open. The selected row
                 ' gives the id in column 0 and the name in column 1.
                 If (IsDBNull(dailyForm.Controls("端末番号").ListIndex) = False) Then
@@ -261,7 +255,7 @@ Partial Public Class albeVo
 
                         pInfo.stat = 30
                         tgIniWrite(pInfo)
-                        ReleaseComObject(rot)
+                        ReleaseComObject(accessApp)
                         Exit Sub
                     End If
                     j = 9
@@ -271,18 +265,18 @@ Partial Public Class albeVo
                     mySQL &= " Where [カルテ番号]=" & pInfo.pcode.ToString
                     Cm.CommandText = mySQL
                     Try
-                        readingrate = Cm.ExecuteReader
+                        reader = Cm.ExecuteReader
                         ' Each query below reads only the first matching row. When there is no
                         ' row, the fields keep their earlier values.
-                        If readingrate.Read Then
-                            If (IsDBNull(readingrate.Item("氏名")) = False) Then
-                                pInfo.pname = readingrate("氏名")
+                        If reader.Read Then
+                            If (IsDBNull(reader.Item("氏名")) = False) Then
+                                pInfo.pname = reader("氏名")
                             End If
-                            If (IsDBNull(readingrate.Item("フリガナ")) = False) Then
-                                pInfo.pfuri = readingrate("フリガナ")
+                            If (IsDBNull(reader.Item("フリガナ")) = False) Then
+                                pInfo.pfuri = reader("フリガナ")
                             End If
-                            If (IsDBNull(readingrate.Item("性別コード")) = False) Then
-                                myGen = CInt(Val(readingrate.Item("性別コード")))
+                            If (IsDBNull(reader.Item("性別コード")) = False) Then
+                                myGen = CInt(Val(reader.Item("性別コード")))
 
                                 If myGen = 1 Then
                                     ' This branch writes "男"/"女", while Case Else writes
@@ -293,28 +287,28 @@ Partial Public Class albeVo
                                 End If
                             End If
 
-                            fXnen = ""
-                            fXgetu = ""
-                            fXbi = ""
-                            fGetu = ""
+                            birthEra = ""
+                            birthYear = ""
+                            birthMonth = ""
+                            birthDay = ""
                             ' 生年月日 --> 月齢、年齢。
 
-                            If (IsDBNull(readingrate.Item("年号")) = False) Then
-                                fXnen = readingrate.Item("年号")
+                            If (IsDBNull(reader.Item("年号")) = False) Then
+                                birthEra = reader.Item("年号")
                             End If
-                            If (IsDBNull(readingrate.Item("生年")) = False) Then
-                                fXgetu = readingrate.Item("生年")
+                            If (IsDBNull(reader.Item("生年")) = False) Then
+                                birthYear = reader.Item("生年")
                             End If
-                            If (IsDBNull(readingrate.Item("月")) = False) Then
-                                fXbi = readingrate.Item("月")
+                            If (IsDBNull(reader.Item("月")) = False) Then
+                                birthMonth = reader.Item("月")
                             End If
-                            If (IsDBNull(readingrate.Item("日")) = False) Then
-                                fGetu = readingrate.Item("日")
+                            If (IsDBNull(reader.Item("日")) = False) Then
+                                birthDay = reader.Item("日")
                             End If
 
                             ' A null era, year, month or day leaves an empty string, and CInt("")
                             ' throws. That is caught below and ends with status 31.
-                            pInfo.pbirth = tgWatoSei(fXnen, CInt(fXgetu), CInt(fXbi), CInt(fGetu))
+                            pInfo.pbirth = tgWatoSei(birthEra, CInt(birthYear), CInt(birthMonth), CInt(birthDay))
 
                             ' 年齢、月齢計算
                             myAge = 0 : ymonth = 0
@@ -362,24 +356,24 @@ Partial Public Class albeVo
 
                             pInfo.page2 = myAge.ToString
 
-                            If (IsDBNull(readingrate.Item("住所１")) = False) Then
-                                pInfo.pjusho1 = readingrate.Item("住所１")
+                            If (IsDBNull(reader.Item("住所１")) = False) Then
+                                pInfo.pjusho1 = reader.Item("住所１")
                             End If
-                            If (IsDBNull(readingrate.Item("住所２")) = False) Then
-                                pInfo.pjusho2 = readingrate.Item("住所２")
+                            If (IsDBNull(reader.Item("住所２")) = False) Then
+                                pInfo.pjusho2 = reader.Item("住所２")
                             End If
-                            If (IsDBNull(readingrate.Item("TEL")) = False) Then
-                                pInfo.ptel = readingrate.Item("TEL")
+                            If (IsDBNull(reader.Item("TEL")) = False) Then
+                                pInfo.ptel = reader.Item("TEL")
                             End If
-                            If (IsDBNull(readingrate.Item("郵便番号")) = False) Then
-                                pInfo.pzip = readingrate.Item("郵便番号")
+                            If (IsDBNull(reader.Item("郵便番号")) = False) Then
+                                pInfo.pzip = reader.Item("郵便番号")
                             End If
-                            If (IsDBNull(readingrate.Item("職業")) = False) Then
-                                pInfo.pjob = readingrate.Item("職業")
+                            If (IsDBNull(reader.Item("職業")) = False) Then
+                                pInfo.pjob = reader.Item("職業")
                             End If
 
                         End If
-                        readingrate.Close()
+                        reader.Close()
                     Catch ex As Exception
                         tgLog("患者マスター読込エラー：" & ex.Message)
                         ' On any read failure the database is closed before the status is written,
@@ -388,7 +382,7 @@ Partial Public Class albeVo
 
                         pInfo.stat = 31
                         tgIniWrite(pInfo)
-                        ReleaseComObject(rot)
+                        ReleaseComObject(accessApp)
                         Exit Sub
                     End Try
 
@@ -400,23 +394,23 @@ Partial Public Class albeVo
                     mySQL &= " Where [カルテ番号]=" & pInfo.pcode.ToString
                     Cm.CommandText = mySQL
                     Try
-                        readingrate = Cm.ExecuteReader
-                        If readingrate.Read Then
-                            If (IsDBNull(readingrate.Item("保険コード")) = False) Then
-                                pInfo.pInsCode = readingrate.Item("保険コード")
+                        reader = Cm.ExecuteReader
+                        If reader.Read Then
+                            If (IsDBNull(reader.Item("保険コード")) = False) Then
+                                pInfo.pInsCode = reader.Item("保険コード")
                             End If
-                            If (IsDBNull(readingrate.Item("保険種類")) = False) Then
-                                pInfo.pHoken = readingrate.Item("保険種類")
+                            If (IsDBNull(reader.Item("保険種類")) = False) Then
+                                pInfo.pHoken = reader.Item("保険種類")
                             End If
                         End If
-                        readingrate.Close()
+                        reader.Close()
                     Catch ex As Exception
                         tgLog("患者保険マスター読込エラー：" & ex.Message)
                         tgCloseDB()
 
                         pInfo.stat = 32
                         tgIniWrite(pInfo)
-                        ReleaseComObject(rot)
+                        ReleaseComObject(accessApp)
                         Exit Sub
                     End Try
 
@@ -426,20 +420,20 @@ Partial Public Class albeVo
                     mySQL &= " Where [カルテ番号]=" & pInfo.pcode.ToString
                     Cm.CommandText = mySQL
                     Try
-                        readingrate = Cm.ExecuteReader
-                        If readingrate.Read Then
-                            If (IsDBNull(readingrate.Item("包括名")) = False) Then
-                                pInfo.pHoukatu = readingrate.Item("包括名")
+                        reader = Cm.ExecuteReader
+                        If reader.Read Then
+                            If (IsDBNull(reader.Item("包括名")) = False) Then
+                                pInfo.pHoukatu = reader.Item("包括名")
                             End If
                         End If
-                        readingrate.Close()
+                        reader.Close()
                     Catch ex As Exception
                         tgLog("患者包括マスター読込エラー：" & ex.Message)
                         tgCloseDB()
 
                         pInfo.stat = 33
                         tgIniWrite(pInfo)
-                        ReleaseComObject(rot)
+                        ReleaseComObject(accessApp)
                         Exit Sub
                     End Try
 
@@ -450,20 +444,20 @@ Partial Public Class albeVo
                     mySQL &= " Where [カルテ番号]=" & pInfo.pcode.ToString
                     Cm.CommandText = mySQL
                     Try
-                        readingrate = Cm.ExecuteReader
-                        If readingrate.Read Then
-                            If (IsDBNull(readingrate.Item("医師名")) = False) Then
-                                pInfo.pTantou = readingrate.Item("医師名")
+                        reader = Cm.ExecuteReader
+                        If reader.Read Then
+                            If (IsDBNull(reader.Item("医師名")) = False) Then
+                                pInfo.pTantou = reader.Item("医師名")
                             End If
                         End If
-                        readingrate.Close()
+                        reader.Close()
                     Catch ex As Exception
                         tgLog("患者属性追加読込エラー：" & ex.Message)
                         tgCloseDB()
 
                         pInfo.stat = 34
                         tgIniWrite(pInfo)
-                        ReleaseComObject(rot)
+                        ReleaseComObject(accessApp)
                         Exit Sub
                     End Try
 
@@ -557,7 +551,7 @@ Partial Public Class albeVo
             tgIniWrite(pInfo)
 
             j = 13
-            ReleaseComObject(rot)
+            ReleaseComObject(accessApp)
 
             j = 14
         Catch ex As Exception
@@ -566,7 +560,7 @@ Partial Public Class albeVo
             tgLog("その他のエラー：" & ex.Message & vbCrLf)
             txtCode.Text = j.ToString
             txtName.Text = ex.Message
-            If rot IsNot Nothing Then ReleaseComObject(rot)
+            If accessApp IsNot Nothing Then ReleaseComObject(accessApp)
             pInfo.stat = 26
             tgIniWrite(pInfo)
         End Try

@@ -17,7 +17,6 @@ Partial Public Class albeVo
     ''' </summary>
     Private Sub tgIniUpdateOld()
         ' INIファイル 更新
-        Dim ms As String
         Dim bRunLORREVEX As Boolean
         Dim pinfo As tgFuncs.PcodeInfo
         ' Failure records are written from this same structure, so these fields start empty
@@ -58,7 +57,6 @@ Partial Public Class albeVo
         End If
 
         '動作中かのチェック
-        ms = ""
         bRunLORREVEX = False
         Dim p As System.Diagnostics.Process
         Dim pA() As System.Diagnostics.Process
@@ -89,19 +87,15 @@ Partial Public Class albeVo
         Dim objApp As Object = Nothing
         Dim objF As Object
         Dim objForm As Object
-        Dim ctrlName As String
-        ctrlName = "患者マスター"
-        Dim vC As Long
-        Dim vS As String
+        Dim frmName As String
+        frmName = "患者マスター"
         Dim vSex As Integer
         Dim bFind As Boolean
 
         Dim ss As String
-        Dim hasimei As String
+        Dim payRate As String
         Dim u As String
         '------------------------------------------
-        vC = 0
-        vS = ""
         Try
             objApp = GetObjectFromROT(tgFuncs.MDBPATH, False)
             If objApp Is Nothing Then
@@ -118,7 +112,7 @@ Partial Public Class albeVo
             For Each objForm In objApp.Forms
                 i = i + 1
                 ss = ss & ("fname" + i.ToString + "=" & objForm.Name & ":")
-                If objForm.Name = ctrlName Then
+                If objForm.Name = frmName Then
                     bFind = True
                     Exit For
                 End If
@@ -133,7 +127,7 @@ Partial Public Class albeVo
                 Exit Sub
             End If
 
-            objF = objApp.Forms(ctrlName)
+            objF = objApp.Forms(frmName)
 
             '患者マスター
             '---------------------------------------------------
@@ -142,15 +136,15 @@ Partial Public Class albeVo
             'X 個別患者迄の経路
             'X iniに上書き
 
-            hasimei = ""
+            payRate = ""
             ' An empty or non-numeric value fails IsNumeric, so a blank field stops here with
             ' status 23.
             If Not IsDBNull(objF.Controls("支払率表紙").Value) Then
-                hasimei = objF.Controls("支払率表紙").Value
+                payRate = objF.Controls("支払率表紙").Value
             End If
-            If IsNumeric(hasimei) = False Then
+            If IsNumeric(payRate) = False Then
                 Marshal.ReleaseComObject(objApp)
-                pinfo.stat = 23 'hasimeiがみつからない
+                pinfo.stat = 23 'payRateがみつからない
                 tgIniWrite(pinfo)
                 Exit Sub
             End If

@@ -539,25 +539,25 @@ Partial Public Class albeVo
                 Try
                     Dim sqlDR As OleDbDataReader = Cm.ExecuteReader()
 
-                    Dim lngItemCnt As Integer = 0
+                    Dim itemCnt As Integer = 0
                     Do While sqlDR.Read()
                         ' At most 100 rows are read, which fills icode and iname at indexes 0 to
                         ' 99.
-                        If (lngItemCnt >= 100) Then Exit Do
+                        If (itemCnt >= 100) Then Exit Do
 
                         ' A row with a null terminal number still uses up a slot and counts in
                         ' imax, but that slot keeps its previous values. A null name likewise
                         ' leaves the old name in place.
                         If Not (IsDBNull(sqlDR.Item("端末番号"))) Then
-                            Me.iInfo.icode(lngItemCnt) = CType(sqlDR.Item("端末番号"), Long)
+                            Me.iInfo.icode(itemCnt) = CType(sqlDR.Item("端末番号"), Long)
                             If Not (IsDBNull(sqlDR.Item("医師名"))) Then
-                                Me.iInfo.iname(lngItemCnt) = CType(sqlDR.Item("医師名"), String)
+                                Me.iInfo.iname(itemCnt) = CType(sqlDR.Item("医師名"), String)
                             End If
                         End If
-                        lngItemCnt = lngItemCnt + 1
+                        itemCnt = itemCnt + 1
                         ' imax is set inside the loop, so an empty table leaves the previous imax
                         ' unchanged.
-                        Me.iInfo.imax = lngItemCnt
+                        Me.iInfo.imax = itemCnt
                     Loop
 
                     sqlDR.Close()
