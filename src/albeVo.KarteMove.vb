@@ -88,7 +88,7 @@ Partial Public Class albeVo
                 Exit Sub
             End If
 
-            Dim App As Object = openApp.DoCmd
+            Dim doCmd As Object = openApp.DoCmd
             Dim frm As Object
             Dim frmFlg As Boolean
             Dim strHokensho As String
@@ -101,7 +101,7 @@ Partial Public Class albeVo
 
                     ' This reopens the patient master filtered to the number typed in sendID. Val
                     ' turns non-numeric input into 0.
-                    App.OpenForm(frmName, , "SELECT カルテ番号 FROM Q_患者マスター WHERE カルテ番号=" & Val(sendID.Text).ToString)
+                    doCmd.OpenForm(frmName, , "SELECT カルテ番号 FROM Q_患者マスター WHERE カルテ番号=" & Val(sendID.Text).ToString)
 
                     strHokensho = .Controls("保険者番号").Value.ToString
 
@@ -256,19 +256,19 @@ Partial Public Class albeVo
                                 Exit Sub
                             End If
                             If PvCode < 1 Then Exit Sub
-                            Dim dtBit As Date
-                            dtBit = DateValue(ryousyuDate)
+                            Dim visitDate As Date
+                            visitDate = DateValue(ryousyuDate)
                             '受診日が本日と一致しない場合
-                            If dtBit <> Today() Then
+                            If visitDate <> Today() Then
                                 If MsgBox("本日の受診ではありませんが発行しますか？", MsgBoxStyle.YesNo, "確認") <> MsgBoxResult.Yes Then
                                     Exit Sub
                                 End If
                             End If
 
-                            Dim ryousyuPvCodeOur As String
+                            Dim ryousyuLabel As String
                             ' The last digit of the chart number is shown as a branch. For
                             ' example, 12345 gives "カルテ番号(1234-5)".
-                            ryousyuPvCodeOur = "カルテ番号(" & Format(Int(PxCode / 10), "0") & "-" & Format(PxCode Mod 10, "0") & ")"
+                            ryousyuLabel = "カルテ番号(" & Format(Int(PxCode / 10), "0") & "-" & Format(PxCode Mod 10, "0") & ")"
                             Dim ryousyuComment As String
                             ryousyuComment = ""
 
@@ -297,7 +297,7 @@ Partial Public Class albeVo
                             strSQL = strSQL & " Where [カルテ番号]=" & PxCode.ToString
                             ' Access date literals take the #yyyy/MM/dd# form, so the visit date
                             ' is formatted to match only that day's memos.
-                            strSQL = strSQL & " And [日付]=#" & Format(dtBit, "yyyy/MM/dd") & "#"
+                            strSQL = strSQL & " And [日付]=#" & Format(visitDate, "yyyy/MM/dd") & "#"
                             tgFuncs.Cm.CommandText = strSQL
                             Try
                                 dbPx = tgFuncs.Cm.ExecuteReader()
@@ -327,9 +327,9 @@ Partial Public Class albeVo
                             ' visit date, drug marker and memo comments. A null name gives an
                             ' empty second line.
                             Dim ryousyuText As String
-                            ryousyuText = ryousyuPvCodeOur & vbCrLf
+                            ryousyuText = ryousyuLabel & vbCrLf
                             ryousyuText = ryousyuText & ryousyuName & vbCrLf
-                            ryousyuText = ryousyuText & Format(dtBit, "yyyy/MM/dd") & vbCrLf
+                            ryousyuText = ryousyuText & Format(visitDate, "yyyy/MM/dd") & vbCrLf
                             ryousyuText = ryousyuText & ryousyuPlus & vbCrLf
                             ryousyuText = ryousyuText & ryousyuComment & vbCrLf
                             Dim strText As String
@@ -380,19 +380,19 @@ Partial Public Class albeVo
                         If IsDate(ryousyuDate) = False Then
                             Exit Sub
                         End If
-                        Dim dtBit As Date
-                        dtBit = DateValue(ryousyuDate)
-                        Dim ryousyuPvCodeOur As String
-                        ryousyuPvCodeOur = "カルテ番号(" & Format(Int(PxCode / 10), "0") & "-" & Format(PxCode Mod 10, "0") & ")"
+                        Dim visitDate As Date
+                        visitDate = DateValue(ryousyuDate)
+                        Dim ryousyuLabel As String
+                        ryousyuLabel = "カルテ番号(" & Format(Int(PxCode / 10), "0") & "-" & Format(PxCode Mod 10, "0") & ")"
 
                         ' The first line written for this receipt is the plain chart number, for
                         ' example "12345", with the last digit kept.
-                        ryousyuPvCodeOur = PxCode.ToString
+                        ryousyuLabel = PxCode.ToString
 
                         Dim ryousyuText As String
-                        ryousyuText = ryousyuPvCodeOur & vbCrLf
+                        ryousyuText = ryousyuLabel & vbCrLf
                         ryousyuText = ryousyuText & ryousyuName & vbCrLf
-                        ryousyuText = ryousyuText & Format(dtBit, "yyyy/MM/dd") & vbCrLf
+                        ryousyuText = ryousyuText & Format(visitDate, "yyyy/MM/dd") & vbCrLf
 
                         Dim strText As String
                         strText = "C:\lorrevex\2-4受付番号発行システムR\dormelia200en.txt"
@@ -618,8 +618,6 @@ Partial Public Class albeVo
                         Shell("explorer """ & strFolder & """", AppWinStyle.MinimizedFocus)
                     End If
 
-                    Dim getPath As String
-                    getPath = ""
                     ' 205 ignores the configured import tool and always uses the fixed
                     ' imgImport.exe path. 313 starts no drawing tool. Every other code runs the
                     ' configured tool and waits for it to exit, so the files it saves exist before
@@ -642,13 +640,11 @@ Partial Public Class albeVo
                     ' lowercased full path, not only at its end. An empty pFileFDExtension splits
                     ' into one empty entry, and that entry matches every file in the folder.
                     extArray = strExtension.Split(",")
-                    Dim fselector As String
-                    fselector = strFolder
                     Dim allFiles() As String
                     ' If the folder key is missing or null, strFolder stays "" and GetFiles
                     ' throws. The outer Catch then shows the exception message and nothing is
                     ' renamed or imported.
-                    allFiles = Directory.GetFiles(fselector, "*")
+                    allFiles = Directory.GetFiles(strFolder, "*")
                     Dim fbFileName As String
                     Dim fbExtension As String
                     Dim fileCnt As Integer
@@ -668,7 +664,6 @@ Partial Public Class albeVo
                                 ' several files are renamed within the same second.
                                 FBNames = Path.GetDirectoryName(fbTPath) & "\" & strKarute & "_" & Format(Now(), "yyyyMMddHHmmss") & "_" & Format(fileCnt, "0000") & "_fd" & fbExtension
                                 File.Move(fbTPath, FBNames)
-                                getPath = getPath & fbTPath & vbCrLf
                             End If
                         Next
                     Next
@@ -891,10 +886,8 @@ Partial Public Class albeVo
 
                     Dim extArray() As String
                     extArray = strExtension.Split(",")
-                    Dim fselector As String
-                    fselector = strFolder
                     Dim allFiles() As String
-                    allFiles = Directory.GetFiles(fselector, "*")
+                    allFiles = Directory.GetFiles(strFolder, "*")
                     Dim fbFileName As String
                     Dim fbExtension As String
                     Dim fileCnt As Integer
@@ -1088,8 +1081,6 @@ Partial Public Class albeVo
                         Shell("explorer """ & strFolder & """", AppWinStyle.MinimizedFocus)
                     End If
 
-                    Dim getPath As String
-                    getPath = ""
                     ' Inside 501 to 503 only Case Else can match, so the configured drawing tool
                     ' always runs and is waited on when it exists.
                     Select Case cmdFlg
@@ -1105,10 +1096,8 @@ Partial Public Class albeVo
 
                     Dim extArray() As String
                     extArray = strExtension.Split(",")
-                    Dim fselector As String
-                    fselector = strFolder
                     Dim allFiles() As String
-                    allFiles = Directory.GetFiles(fselector, "*")
+                    allFiles = Directory.GetFiles(strFolder, "*")
                     Dim fbFileName As String
                     Dim fbExtension As String
                     Dim fileCnt As Integer
@@ -1123,7 +1112,6 @@ Partial Public Class albeVo
                                 Dim FBNames As String
                                 FBNames = Path.GetDirectoryName(fbTPath) & "\" & strKarute & "_" & Format(Now(), "yyyyMMddHHmmss") & "_" & Format(fileCnt, "0000") & "_fd" & fbExtension
                                 File.Move(fbTPath, FBNames)
-                                getPath = getPath & fbTPath & vbCrLf
                             End If
                         Next
                     Next
@@ -1163,7 +1151,7 @@ Partial Public Class albeVo
 
             ElseIf cmdFlg = 1001 Then
                 ' 1001 and 1002 requery the form when it is already open; otherwise they open it
-                ' in normal view (0).
+                ' in normal view.
                 frmFlg = False
                 Dim strFrm As String
                 strFrm = "_■業務日誌"
@@ -1178,7 +1166,7 @@ Partial Public Class albeVo
                     frm = openApp.Forms(strFrm)
                     frm.Requery()
                 Else
-                    App.OpenForm(strFrm, 0)
+                    doCmd.OpenForm(strFrm, acViewNormal)
                 End If
 
             ElseIf cmdFlg = 1002 Then
@@ -1196,7 +1184,7 @@ Partial Public Class albeVo
                     frm = openApp.Forms(strFrm)
                     frm.Requery()
                 Else
-                    App.OpenForm(strFrm, 0)
+                    doCmd.OpenForm(strFrm, acViewNormal)
                 End If
 
             ElseIf cmdFlg = 2001 Then

@@ -58,7 +58,7 @@ Partial Public Class albeVo
         Try
 
             Dim f As Object                 '個別フォーム
-            Dim v As Object                 'フォーム
+            Dim patientForm As Object       'フォーム
             tgApp = GetObject(tgPath)
             '指定の名前のフォームが開いているかを調べる
             Dim tgFlg As Boolean
@@ -81,11 +81,11 @@ Partial Public Class albeVo
                 Return
             End If
 
-            v = tgApp.Forms(tgForm)         '個別フォームを取得
+            patientForm = tgApp.Forms(tgForm) '個別フォームを取得
             ' Val turns non-numeric text into 0, and a missing control throws into the Catch
             ' below, which releases the application.
-            iCht = Val(v.Controls("カルテ番号").Value)        '診察券番号
-            tgName = v.Controls("氏名").Value           '氏名
+            iCht = Val(patientForm.Controls("カルテ番号").Value) '診察券番号
+            tgName = patientForm.Controls("氏名").Value '氏名
             System.Runtime.InteropServices.Marshal.ReleaseComObject(tgApp)
 
         Catch ex As Exception
