@@ -213,7 +213,7 @@ Partial Public Class albeVo
     Friend WithEvents stat As System.Windows.Forms.Label
     Friend WithEvents lblButton As System.Windows.Forms.Label
 
-    Private Sub Form1_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
+    Private Sub albeVo_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
 
         Me.Text = "albeVo Ver" & tgVersion
         tgBaseFolder = System.IO.Path.GetDirectoryName(System.Reflection.Assembly.GetExecutingAssembly().Location)
@@ -230,7 +230,6 @@ Partial Public Class albeVo
         End If
 
         Dim cmdL As String = ""
-        Dim i As Integer = 0
 
         Dim args As String() = Environment.GetCommandLineArgs
         ' Exactly one argument after the program path takes this branch, and an argument of "end"
@@ -268,25 +267,25 @@ Partial Public Class albeVo
         Dim sect As String = "Window"
         If System.IO.File.Exists(filLoc) = False Then Exit Sub
 
-        On Error GoTo err_Renamed
+        On Error GoTo ErrorHandler
         With Me
             Dim WinL As Long = tgIni関係.GetIniData(filLoc, sect, "WinLeft")
             Dim WinT As Long = tgIni関係.GetIniData(filLoc, sect, "WinTop")
-            Dim WinX As Long = tgIni関係.GetIniData(filLoc, sect, "WinWidth")
-            Dim WinY As Long = tgIni関係.GetIniData(filLoc, sect, "WinHeight")
+            Dim WinW As Long = tgIni関係.GetIniData(filLoc, sect, "WinWidth")
+            Dim WinH As Long = tgIni関係.GetIniData(filLoc, sect, "WinHeight")
             ' Location and size are applied before WindowState, so a maximized window keeps the
-            ' saved normal bounds to restore to. Any read or conversion error jumps to err_Renamed
+            ' saved normal bounds to restore to. Any read or conversion error jumps to ErrorHandler
             ' and maximizes the form.
             If .WindowState = FormWindowState.Normal Then
                 .Location = New Point(WinL, WinT)
-                .Size = New Size(WinX, WinY)
+                .Size = New Size(WinW, WinH)
             End If
             .WindowState = tgIni関係.GetIniData(filLoc, sect, "WindowState")
         End With
         On Error GoTo 0
         Exit Sub
 
-err_Renamed:
+ErrorHandler:
         Me.WindowState = FormWindowState.Maximized
     End Sub
 
@@ -321,15 +320,12 @@ err_Renamed:
 
     Private Sub Button1_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Button1.Click
         GetROT()
-        Dim dbSection As String = "D:\dynsv\DYNA_cnt21e.mdb"
         If System.IO.File.Exists(tgBaseFolder & LinkbarMSSini) Then
             MDBPATH = tgIni関係.GetIniData(tgBaseFolder & LinkbarMSSini, "System", "ClientDB")
         End If
 
-        dbSection = MDBPATH
-        Dim obj As Object = GetObjectFromROT(dbSection, True)
+        Dim obj As Object = GetObjectFromROT(MDBPATH, True)
         Dim Forms As String = MDBPATH & ":"
-        Dim flg As Boolean = False
         Dim i As Integer = 0
         For Each obje In obj.Forms
             i = i + 1
@@ -386,7 +382,7 @@ err_Renamed:
         runningObjectTable = Nothing
         Return ret
     End Function
-    Private Function GetObjectFromROT(dispName As String, flg As Boolean) As Object
+    Private Function GetObjectFromROT(dispName As String, showMsg As Boolean) As Object
         Dim retObj As Object = Nothing
         Dim hr As Integer = 0
         ' Both names are lowered, so the match ignores case.
@@ -411,7 +407,7 @@ err_Renamed:
             Dim displayName As String = ""
             monikers(0).GetDisplayName(bindContext, Nothing, displayName)
             displayName = displayName.ToLower
-            If flg Then
+            If showMsg Then
                 MsgBox("ROT=[" & displayName & "]=[" & INdispName & "]" & (displayName = INdispName).ToString())
             End If
             If displayName = INdispName Then
