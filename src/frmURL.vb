@@ -4,7 +4,7 @@ Public Class frmURL
 
     Dim ci As ConfigInfo
 
-    Private Sub frmSettei_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Me.Load
+    Private Sub frmURL_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Me.Load
         '----------------------------------------
         '   初期設定ファイル取得
         '----------------------------------------
@@ -36,7 +36,6 @@ Public Class frmURL
     '------------------------------------------------------------------------------------------------------------------------------
     Private Sub tgReadIni()
 
-        Dim FSO As Object
         Dim txtFileName As String
         Dim dataSection As String
         Dim wl As Long
@@ -48,14 +47,10 @@ Public Class frmURL
         ' folder.
         txtFileName = System.Reflection.Assembly.GetExecutingAssembly().Location.Replace(".exe", "Win.ini")
 
-        FSO = CreateObject("Scripting.FileSystemObject")
-
         If Not System.IO.File.Exists(txtFileName) Then
-            FSO = Nothing
             Exit Sub
         End If
 
-        FSO = Nothing
         dataSection = "Window"  'データＩＮＩセクション
 
         ' A missing key or a value that will not convert jumps to ErrorHandler, which maximizes
@@ -76,7 +71,7 @@ Public Class frmURL
             End If
 
             ' WindowState is saved as a number, and Enum.Parse accepts it, so "2" gives Maximized.
-            .WindowState = CType(System.Enum.Parse(GetType(System.Windows.Forms.FormWindowState), CType(tgIni関係.GetIniData(txtFileName, dataSection, "WindowState"), String), True), System.Windows.Forms.FormWindowState)
+            .WindowState = CType(System.Enum.Parse(GetType(System.Windows.Forms.FormWindowState), tgIni関係.GetIniData(txtFileName, dataSection, "WindowState"), True), System.Windows.Forms.FormWindowState)
 
         End With
         On Error GoTo 0
@@ -139,9 +134,9 @@ ErrorHandler:
 
         strURL = txtURL.Text
         If Len(strURL) > 0 Then
-            ' Quotes are removed so the address stays one quoted argument. Style 2 starts the
-            ' browser minimized with focus, and empty text opens nothing.
-            Shell("explorer """ & strURL.Replace("""", "") & """", 2)
+            ' Quotes are removed so the address stays one quoted argument. The browser starts
+            ' minimized with focus, and empty text opens nothing.
+            Shell("explorer """ & strURL.Replace("""", "") & """", AppWinStyle.MinimizedFocus)
         End If
 
     End Sub
