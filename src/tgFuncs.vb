@@ -75,12 +75,12 @@ Module tgFuncs
     ''' </summary>
     Public MDBPATH As String = "D:\dynsv\datadyna.mdb"
     ''' <summary>
-    ''' Returns a boxed Boolean: True once the connection is open, or False after logging the path
-    ''' and the error. Cn and Cm are replaced on every call.
+    ''' Returns True once the connection is open, or False after logging the path and the error. Cn
+    ''' and Cm are replaced on every call.
     ''' </summary>
-    Public Function tgOpenDB() As Object
+    Public Function tgOpenDB() As Boolean
         Dim cs As String
-        Dim ret As Object = False
+        Dim ret As Boolean = False
         Cn = New OleDb.OleDbConnection
         Cm = New OleDb.OleDbCommand
         'Access 2000ﾓｰﾄﾞ
@@ -366,9 +366,9 @@ Module tgIni関係
     End Function
 
     ''' <summary>
-    ''' Returns the boxed API result: nonzero on success, 0 on failure.
+    ''' Returns the API result: nonzero on success, 0 on failure.
     ''' </summary>
-    Public Function SetIniData(ByVal Filename As String, ByVal ApName As String, ByVal KeyName As String, ByVal Param As String) As Object
+    Public Function SetIniData(ByVal Filename As String, ByVal ApName As String, ByVal KeyName As String, ByVal Param As String) As Integer
         Dim ret As Integer = WritePrivateProfileString(ApName, KeyName, Param, Filename)
         SetIniData = ret
     End Function
@@ -377,7 +377,7 @@ Module tgIni関係
     ''' Writes an empty value, so the key stays in the file with nothing after "=". Passing a null
     ''' string instead would remove the key.
     ''' </summary>
-    Public Function SetIniDataNull(ByVal Filename As String, ByVal ApName As String, ByVal KeyName As String) As Object
+    Public Function SetIniDataNull(ByVal Filename As String, ByVal ApName As String, ByVal KeyName As String) As Integer
         Dim ret As Integer
         Dim strNull As String = ""
         ret = WritePrivateProfileString(ApName, KeyName, strNull, Filename)
